@@ -230,6 +230,7 @@ Public Class frmSnipPit
         Catch ex As Exception
             MsgBox("Error:" & vbCrLf & ex.Message)
             Me.Close()
+            Exit Sub
         End Try
 
         lblThedb.Text = thedb
@@ -261,6 +262,7 @@ Public Class frmSnipPit
             Catch ex As Exception
                 MsgBox("Error:" & vbCrLf & ex.Message)
                 Me.Close()
+                Exit Sub
             End Try
         End If
         lblDB.Text = myusername
