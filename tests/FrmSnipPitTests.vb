@@ -54,15 +54,16 @@ Public Class FrmSnipPitTests
             CType(Find(form, "chkPrivate"), CheckBox).Checked = True
             Find(form, "txtDescr").Text = "Walks a list"
             Find(form, "txtNotes").Text = "Needs a list"
-            Find(form, "txtCode").Text = "For Each x In xs" & vbCrLf & "Next"
+            Dim code = "For Each x In xs" & vbCrLf & String.Concat(Enumerable.Repeat("    Console.WriteLine(x)" & vbCrLf, 200)) & "Next"
+            Find(form, "txtCode").Text = code
             Find(form, "txtKeywords").Text = "for each loop"
             Click(form, "btnAdd")
 
             Assert.Equal({Added}, dialogs.Messages)
             Assert.True(form.IsDisposed)
-            Dim snippet = server.Rows("Select ID, Name, Language, Private, Description, Notes, Code from Snippets where Author=@p0", Environment.UserName).Single()
-            Assert.Equal(New Object() {"LOOP DEMO", "VB", -1L, "Walks a list", "Needs a list", "For Each x In xs" & vbCrLf & "Next"}, snippet.Skip(1).ToArray())
-            Assert.Equal({"EACH", "FOR", "LOOP"}, server.Rows("Select Keyword from Keywords where ID=@p0 order by Keyword", snippet(0)).Select(Function(r) r(0)))
+            Dim snippet = server.Rows("Select Name, Language, Private, Description, Notes, Code from Snippets where Author=@p0", Environment.UserName).Single()
+            Assert.Equal(New Object() {"LOOP DEMO", "VB", -1L, "Walks a list", "Needs a list", code}, snippet)
+            Assert.Equal({"EACH", "FOR", "LOOP"}, server.Rows("Select Keyword from Keywords where ID in (Select ID from Snippets where Name=@p0) order by Keyword", "LOOP DEMO").Select(Function(r) r(0)))
         End Using
     End Sub
 
