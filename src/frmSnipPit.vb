@@ -53,9 +53,6 @@ Public Class frmSnipPit
                 conn1.Open()
                 dr2 = cmd1.ExecuteReader
                 If Not dr2.Read Then
-                    ' From here on, every connection string in this method logs in as the typed
-                    ' author name rather than the earlier login ID.
-                    myusername = txtAuthor.Text
                     qry2 = "Insert into Authors (Author) VALUES (@Author)"
                     str2 = "server=" & thedb & ";uid=" & myusername & ";pwd=" & mypwd
                     str2 += ";initial catalog=""SnipPit"""

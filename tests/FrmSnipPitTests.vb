@@ -77,14 +77,14 @@ Public Class FrmSnipPitTests
             Assert.True(Find(form, "txtAuthor").Enabled)
 
             Find(form, "txtName").Text = "hello"
-            Find(form, "txtAuthor").Text = "alice"
+            Find(form, "txtAuthor").Text = "bob"
             Find(form, "cmbLang").Text = "cobol"
             Click(form, "btnAdd")
 
             Assert.Equal(Added, dialogs.Messages.Last())
-            Assert.Equal({"ALICE"}, server.Rows("Select Author from Authors").Select(Function(r) r(0)))
+            Assert.Equal({"BOB"}, server.Rows("Select Author from Authors").Select(Function(r) r(0)))
             Assert.Equal({"COBOL"}, server.Rows("Select Language from Languages").Select(Function(r) r(0)))
-            Assert.Equal("ALICE", server.Rows("Select Author from Snippets where Name=@p0", "HELLO").Single()(0))
+            Assert.Equal("BOB", server.Rows("Select Author from Snippets where Name=@p0", "HELLO").Single()(0))
             Assert.Empty(server.Rows("Select Keyword from Keywords"))
         End Using
     End Sub
