@@ -387,7 +387,7 @@ Public Class frmSnipPit
                 x += 1
                 keywords(x) = Mid(string1, 1, string1.IndexOf(spc))
             End If
-            While string1.IndexOf(spc) > 0
+            While string1.IndexOf(spc) >= 0
                 ' Mid is 1-based and IndexOf is 0-based, so +2 starts just past the space. For
                 ' example, "AB CD" has the space at index 2, and Mid(s, 4) gives "CD".
                 string1 = Mid(string1, string1.IndexOf(spc) + 2, string1.Length)

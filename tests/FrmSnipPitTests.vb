@@ -56,7 +56,7 @@ Public Class FrmSnipPitTests
             Find(form, "txtNotes").Text = "Needs a list"
             Dim code = "For Each x In xs" & vbCrLf & String.Concat(Enumerable.Repeat("    Console.WriteLine(x)" & vbCrLf, 200)) & "Next"
             Find(form, "txtCode").Text = code
-            Find(form, "txtKeywords").Text = "for each loop"
+            Find(form, "txtKeywords").Text = "for  each loop"
             Click(form, "btnAdd")
 
             Assert.Equal({Added}, dialogs.Messages)
