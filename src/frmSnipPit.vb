@@ -72,6 +72,7 @@ Public Class frmSnipPit
                     End If
                 End If
                 dr2.Close()
+                conn1.Close()
             Catch ex As Exception
                 MsgBox("Error:" & vbCrLf & ex.Message)
                 Me.Close()
@@ -202,10 +203,10 @@ Public Class frmSnipPit
         Dim snipget As frmSnipPit_Get
         Dim num As Integer
         Dim LineOfText As String
+        Dim objReader As System.IO.StreamReader
 
         Try
             'The following reads database info from the settings/config file.
-            Dim objReader As System.IO.StreamReader
             objReader = My.Computer.FileSystem.OpenTextFileReader(inifile)
 
             thedb = Trim(objReader.ReadLine)
@@ -218,13 +219,14 @@ Public Class frmSnipPit
                 Exit Sub
             End If
             ' VB converts the text to Boolean, so "-1" gives True and "0" gives False. Text it
-            ' cannot convert throws and lands in the Catch below.
+            ' cannot convert throws and lands in the Catch below, which closes the file.
             autoauthor = objReader.ReadLine
             ' A missing third line gives an empty password, because Trim turns Nothing into an
             ' empty string.
             mypwd = Trim(objReader.ReadLine)
             objReader.Close()
         Catch ex As Exception
+            If objReader IsNot Nothing Then objReader.Close()
             MsgBox("Error:" & vbCrLf & ex.Message)
             Me.Close()
             Exit Sub
