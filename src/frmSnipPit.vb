@@ -11,7 +11,7 @@ Public Class frmSnipPit
     Public copytext As String = ""
     Public autoauthor As Boolean = True
     Public thedb As String = ""
-    Public inifile As String = "C:\\Program Files\\SnipPit\\SnipPit.ini"
+    Public inifile As String = "C:\Program Files\SnipPit\SnipPit.ini"
     Public mypwd As String = ""
 
     Private Sub btnAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdd.Click
