@@ -21,16 +21,15 @@ Public Class frmSnipPit
         Dim privi As Integer = IIf(chkPrivate.Checked = True, -1, 0)
         Dim str, str1, str2, str3 As String
         Dim conn1, conn2, conn3, conn4 As SqlConnection
-        Dim qry21, qry1, qry2, qry22, qry, qry4, qry41, qry23, qry5, qry11 As String
+        Dim qry2, qry22, qry, qry41, qry23, qry11 As String
         Dim num1 As Integer
         Dim dr2, dr22, dr23 As SqlDataReader
         Dim cmd2, cmd1, cmd3, cmd4 As SqlCommand
         Dim str21, str11, str23, str51 As String
-        Dim conn21, conn11, conn23, conn51 As SqlConnection
-        Dim qry211, qry111, qry231, qry511 As String
-        Dim cmd21, cmd11, cmd23, cmd51 As SqlCommand
+        Dim conn21, conn11, conn51 As SqlConnection
+        Dim qry111 As String
+        Dim cmd21, cmd11, cmd51 As SqlCommand
         Dim x As Integer
-        Dim wordarray(100) As String
 
         ' Name, language and author are upper-cased before any lookup, so the existence checks and
         ' inserts all compare and store the same form.
@@ -195,15 +194,14 @@ Public Class frmSnipPit
     End Sub
 
     Private Sub frmSnipPit_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim str, str2, str21, str3, str4, str5, str6 As String
-        Dim conn, conn2, conn21, conn3, conn4, conn5, conn6 As SqlConnection
-        Dim qry, qry2, qry21, qry3, qry4, qry5, qry6 As String
-        Dim dr, dr21, dr3, dr5 As SqlDataReader
-        Dim cmd, cmd2, cmd21, cmd3, cmd4, cmd5, cmd6 As SqlCommand
+        Dim str, str2, str4 As String
+        Dim conn, conn2, conn21, conn4 As SqlConnection
+        Dim qry, qry2, qry21, qry4 As String
+        Dim dr, dr21, dr3 As SqlDataReader
+        Dim cmd, cmd2, cmd21, cmd4 As SqlCommand
         Dim snipget As frmSnipPit_Get
         Dim num As Integer
-        Dim LineOfText As String
-        Dim objReader As System.IO.StreamReader
+        Dim objReader As System.IO.StreamReader = Nothing
 
         Try
             'The following reads database info from the settings/config file.
@@ -345,10 +343,9 @@ Public Class frmSnipPit
     ''' Each single quote (Chr(39)) in the code box is doubled, for example don't becomes don''t.
     ''' </summary>
     Private Sub parsecode()
-        Dim qt, key As String
+        Dim key As String
         Dim x As Integer
         Dim str As String
-        qt = Chr(34)
         key = Chr(39)
         str = ""
         Try
